@@ -1414,6 +1414,40 @@ Partial Public Class QuavaVan
         End Try
     End Function
     ''' <summary>
+    ''' Adds one row to AttributiveData for Ent: its handle (hex) and the values of its OD records,
+    ''' one column per field, added the first time the field is met.
+    ''' </summary>
+    Private Shared Function getAttributes(ByRef TrAct As Transaction,
+                                          ByRef Ent As Entity,
+                                          ByRef AttributiveData As DataTable) As Boolean
+        getAttributes = False
+        Try
+            Dim RowValues As New Dictionary(Of String, String) From {{"EntHandle", Hex(Ent.Handle.Value)}}
+            Dim MapProj As Autodesk.Gis.Map.Project.ProjectModel = getMapProjActive()
+            Dim EntMapODRecords As Autodesk.Gis.Map.ObjectData.Records = getMapODRecords(MapProj, Ent)
+            If EntMapODRecords IsNot Nothing Then
+                For Each ODRec As Autodesk.Gis.Map.ObjectData.Record In EntMapODRecords
+                    Dim ODFlDefs As ObjectData.FieldDefinitions = MapProj.ODTables.Item(ODRec.TableName).FieldDefinitions
+                    For i As Integer = 0 To ODRec.Count - 1
+                        RowValues(ODFlDefs.Item(i).Name) = ODRec.Item(i).StrValue
+                    Next
+                Next
+            End If
+            For Each ColName As String In RowValues.Keys
+                If Not AttributiveData.Columns.Contains(ColName) Then AttributiveData.Columns.Add(ColName, GetType(String))
+            Next
+            Dim AttrRow As DataRow = AttributiveData.NewRow
+            For Each ColName As String In RowValues.Keys
+                AttrRow(ColName) = RowValues(ColName)
+            Next
+            AttributiveData.Rows.Add(AttrRow)
+            getAttributes = True
+        Catch ex As Exception
+            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error reading attributes, Handle &h" & Hex(Ent.Handle.Value),
+                                              ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Error_Default, False, Nothing)
+        End Try
+    End Function
+    ''' <summary>
     ''' Builds one ring as a single polyline from the ring's edges.
     ''' </summary>
     Private Shared Function getGisPolylineItemFromRing(ByRef TrAct As Transaction,
