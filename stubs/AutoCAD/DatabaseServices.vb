@@ -306,6 +306,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits Entity
         Friend MustOverride ReadOnly Property VertexCount As Integer
         Friend MustOverride Function Vertex(i As Integer) As Autodesk.AutoCAD.Geometry.Point2d
+        Friend MustOverride Sub SetVertex(i As Integer, p As Autodesk.AutoCAD.Geometry.Point2d)
         Friend Overridable Function SegmentBulge(i As Integer) As Double
             Return 0
         End Function
@@ -414,6 +415,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim p As Autodesk.AutoCAD.Geometry.Point3d = If(i = 0, pStart, pEnd)
             Return New Autodesk.AutoCAD.Geometry.Point2d(p.X, p.Y)
         End Function
+        Friend Overrides Sub SetVertex(i As Integer, p As Autodesk.AutoCAD.Geometry.Point2d)
+            If i = 0 Then pStart = New Autodesk.AutoCAD.Geometry.Point3d(p.X, p.Y, pStart.Z) Else pEnd = New Autodesk.AutoCAD.Geometry.Point3d(p.X, p.Y, pEnd.Z)
+        End Sub
         Public Overrides Property Closed As Boolean
             Get
                 Return False
@@ -445,6 +449,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Overrides Function Vertex(i As Integer) As Autodesk.AutoCAD.Geometry.Point2d
             Return pPoints(i)
         End Function
+        Friend Overrides Sub SetVertex(i As Integer, p As Autodesk.AutoCAD.Geometry.Point2d)
+            pPoints(i) = p
+        End Sub
+        Friend Sub RemoveVertexAt(i As Integer)
+            pPoints.RemoveAt(i)
+            pBulges.RemoveAt(i)
+        End Sub
         Friend Overrides Function SegmentBulge(i As Integer) As Double
             Return pBulges(i)
         End Function

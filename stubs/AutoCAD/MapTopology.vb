@@ -343,7 +343,7 @@ Namespace Autodesk.Gis.Map.Topology
             End If
             If result.Polygons.Count = 0 AndAlso result.Entities.Count = 0 Then Throw New MapException("The overlay gives no result")
             pDb.Topologies.Add(result)
-            result.WriteElementTable(table.ODTableName, {Name, topo2.Name}, Function(i) sources(i))
+            result.WriteElementTable(table.ODTableName, {Me.Name, topo2.Name}, Function(i) sources(i))
         End Sub
 
         ''' <summary>map_topoclose: a closed polyline for each ring of each polygon, on the given layer.</summary>
