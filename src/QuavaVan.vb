@@ -718,8 +718,8 @@ Partial Public Class QuavaVan
             End If
             RV = MapTopoCreate(AcadDoc,
                                GeomIds,
-                               LableIDs,
                                NodeIds,
+                               LableIDs,
                                TopoName,
                                IgnoreIncompleteAreas,
                                TopoType)

@@ -45,6 +45,12 @@ Public MustInherit Class DrawingTest
         End Using
     End Function
 
+    Protected Function ModelSpace() As BlockTableRecord
+        Using tr As Transaction = Doc.Database.TransactionManager.StartTransaction
+            Return tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(Doc.Database), Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
+        End Using
+    End Function
+
     Protected Function LastMessage() As String
         Return TORTERIO.TORTERIOTools.TORTERIOMessaging.Messages.Last.Text
     End Function

@@ -75,12 +75,6 @@ Public Class ObjectDataTests
         Assert.Null(TORTERIO.QuavaVan.getMapODRecordsValue(ModelSpace(), "NOTABLE", "AREA"))
     End Sub
 
-    Private Function ModelSpace() As BlockTableRecord
-        Using tr As Transaction = Doc.Database.TransactionManager.StartTransaction
-            Return tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(Doc.Database), Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
-        End Using
-    End Function
-
     <Fact>
     Public Sub Records2IntoDataSetTable()
         Dim ids As List(Of ObjectId) = ParcelsWithRecords({1, "A", 2.5})

@@ -47,7 +47,8 @@ Public Class TopologyTests
     <Fact>
     Public Sub CreateExistsNamesAndDelete()
         DrawTwoSquares()
-        Assert.True(TORTERIO.QuavaVan.MapTopoCreate(Doc, Selection("L"), Nothing, Nothing, "PARCELS", True, 0))
+        Dim label As ObjectId = AddEntity(New DBPoint(New Point3d(5, 5, 0)), "LABEL")
+        Assert.True(TORTERIO.QuavaVan.MapTopoCreate(Doc, Selection("L"), Nothing, Selection("LABEL"), "PARCELS", True, 0))
         Dim ids As New ObjectIdCollection(Selection("L").GetObjectIds)
         Assert.True(TORTERIO.QuavaVan.MapTopoCreate(Doc, ids, Nothing, Nothing, "A_VERY_LONG_NAME_ROADS", False, 1))
         Assert.True(TORTERIO.QuavaVan.MapTopoExists("PARCELS"))
@@ -56,10 +57,12 @@ Public Class TopologyTests
         Assert.Equal({"PARCELS", "_LONG_NAME_ROADS"}, TORTERIO.QuavaVan.getMapTopoNames().Cast(Of String))
         Dim attributes As DataTable = Nothing
         Assert.Equal(7, Geometry("_LONG_NAME_ROADS", attributes).OfType(Of TORTERIO.TORTERIOGisGeom.GisPolyline).Count)
+        Assert.Contains(label, TORTERIO.QuavaVan.getMapODRecordsValue(ModelSpace(), "TPMID_PARCELS", "ID").Keys)
         Dim created As Integer = Entities("0").Count
         Assert.True(TORTERIO.QuavaVan.MapTopoDelete("PARCELS", True, True))
         Assert.False(TORTERIO.QuavaVan.MapTopoExists("PARCELS"))
-        Assert.Equal(created - 9, Entities("0").Count)
+        Assert.Equal(created - 8, Entities("0").Count)
+        Assert.Single(Entities("LABEL"))
         Assert.Equal(7, Entities("L").Count)
         Assert.False(TORTERIO.QuavaVan.MapTopoDelete("PARCELS", True, True))
         Assert.False(TORTERIO.QuavaVan.MapTopoCreate(Doc, New ObjectIdCollection, Nothing, Nothing, "NONE", False, 0))
@@ -75,8 +78,9 @@ Public Class TopologyTests
         Assert.Equal(100, Area(outer.InnerRings(0)), 6)
         Assert.Equal(2, attributes.Rows.Count)
         Assert.Equal({"1", "2"}, attributes.Rows.Cast(Of DataRow).Select(Function(r) r("ID")))
-        Dim pointIds As New ObjectIdCollection({AddEntity(New DBPoint(New Point3d(1, 2, 0)), "PT"), AddEntity(New DBPoint(New Point3d(3, 4, 0)), "PT")})
-        Assert.True(TORTERIO.QuavaVan.MapTopoCreate(Doc, Nothing, pointIds, Nothing, "POINTS", False, 2))
+        AddEntity(New DBPoint(New Point3d(1, 2, 0)), "PT")
+        AddEntity(New DBPoint(New Point3d(3, 4, 0)), "PT")
+        Assert.True(TORTERIO.QuavaVan.MapTopoCreate(Doc, Nothing, Selection("PT"), Nothing, "POINTS", False, 2))
         attributes = Nothing
         Dim last As Point3d = Geometry("POINTS", attributes).Cast(Of TORTERIO.TORTERIOGisGeom.GisPoint).Last.Point
         Assert.Equal({3.0, 4.0}, {last.X, last.Y})

@@ -200,7 +200,7 @@ Namespace Autodesk.Gis.Map.Topology
             Return Factory.CreateLineString(coords.ToArray)
         End Function
 
-        Private Function NewPolyline(coords As Coordinate(), closed As Boolean) As Polyline
+        Friend Shared Function NewPolyline(coords As Coordinate(), closed As Boolean) As Polyline
             NewPolyline = New Polyline
             For i As Integer = 0 To coords.Length - If(closed, 2, 1)
                 NewPolyline.AddVertexAt(NewPolyline.NumberOfVertices, New Autodesk.AutoCAD.Geometry.Point2d(coords(i).X, coords(i).Y), 0, 0, 0)
