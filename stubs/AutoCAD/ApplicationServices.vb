@@ -207,11 +207,12 @@ Namespace Autodesk.AutoCAD.Interop
             If cmd.ToUpper = "CANCELCMD" Then Return
             Dim m As System.Text.RegularExpressions.Match =
                 System.Text.RegularExpressions.Regex.Match(cmd, "^\(map_topoclose\s+""([^""]*)""\s+""([^""]*)""[^)]*\)$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-            If m.Success AndAlso pDoc.Database.Topologies.Exists(m.Groups(1).Value) Then
+            Try
+                If Not m.Success Then Throw New Autodesk.Gis.Map.MapException("Unknown command")
                 pDoc.Database.Topologies.Item(m.Groups(1).Value).CreateClosedPolylines(m.Groups(2).Value)
-            Else
+            Catch ex As Autodesk.Gis.Map.MapException
                 pDoc.OnCommandFailed(cmd)
-            End If
+            End Try
         End Sub
         Public Sub Regen(whichViewports As Common.AcRegenType) Implements IAcadDocument.Regen
         End Sub

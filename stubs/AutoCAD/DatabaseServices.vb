@@ -8,9 +8,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function GetDistanceTo(p As Point2d) As Double
             Return Math.Sqrt((X - p.X) ^ 2 + (Y - p.Y) ^ 2)
         End Function
-        Public Overrides Function ToString() As String
-            Return "(" & X & "," & Y & ")"
-        End Function
     End Structure
 
     Public Structure Point3d
@@ -20,9 +17,6 @@ Namespace Autodesk.AutoCAD.Geometry
         End Sub
         Public Function DistanceTo(p As Point3d) As Double
             Return Math.Sqrt((X - p.X) ^ 2 + (Y - p.Y) ^ 2 + (Z - p.Z) ^ 2)
-        End Function
-        Public Overrides Function ToString() As String
-            Return "(" & X & "," & Y & "," & Z & ")"
         End Function
     End Structure
 
@@ -70,12 +64,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return Obj.Handle
             End Get
         End Property
-        Public Shared Operator =(a As ObjectId, b As ObjectId) As Boolean
-            Return a.Obj Is b.Obj
-        End Operator
-        Public Shared Operator <>(a As ObjectId, b As ObjectId) As Boolean
-            Return a.Obj IsNot b.Obj
-        End Operator
     End Structure
 
     Public Class ObjectIdCollection
@@ -96,7 +84,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Structure
 
     Public Class ResultBuffer
-        Implements IDisposable
         Private ReadOnly pValues As TypedValue()
         Public Sub New(ParamArray values As TypedValue())
             pValues = values
@@ -104,8 +91,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Function AsArray() As TypedValue()
             Return pValues
         End Function
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
     End Class
 
     Public Class ObjectEventArgs
@@ -294,8 +279,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Class DBPoint
         Inherits Entity
         Public Property Position As Autodesk.AutoCAD.Geometry.Point3d
-        Public Sub New()
-        End Sub
         Public Sub New(position As Autodesk.AutoCAD.Geometry.Point3d)
             Me.Position = position
         End Sub
@@ -401,8 +384,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Class Line
         Inherits Curve
         Private pStart As Autodesk.AutoCAD.Geometry.Point3d, pEnd As Autodesk.AutoCAD.Geometry.Point3d
-        Public Sub New()
-        End Sub
         Public Sub New(startPoint As Autodesk.AutoCAD.Geometry.Point3d, endPoint As Autodesk.AutoCAD.Geometry.Point3d)
             pStart = startPoint : pEnd = endPoint
         End Sub
