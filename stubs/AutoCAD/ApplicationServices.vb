@@ -26,10 +26,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
 
     Public Class CommandEventArgs
         Inherits EventArgs
-        Public ReadOnly Property GlobalCommandName As String
-        Public Sub New(commandName As String)
-            GlobalCommandName = commandName
-        End Sub
     End Class
 
     Public Class Document
@@ -44,8 +40,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Public Function LockDocument() As DocumentLock
             Return New DocumentLock
         End Function
-        Friend Sub OnCommandFailed(commandName As String)
-            RaiseEvent CommandFailed(Me, New CommandEventArgs(commandName))
+        Friend Sub OnCommandFailed()
+            RaiseEvent CommandFailed(Me, New CommandEventArgs)
         End Sub
     End Class
 
@@ -211,7 +207,7 @@ Namespace Autodesk.AutoCAD.Interop
                 If Not m.Success Then Throw New Autodesk.Gis.Map.MapException("Unknown command")
                 pDoc.Database.Topologies.Item(m.Groups(1).Value).CreateClosedPolylines(m.Groups(2).Value)
             Catch ex As Autodesk.Gis.Map.MapException
-                pDoc.OnCommandFailed(cmd)
+                pDoc.OnCommandFailed()
             End Try
         End Sub
         Public Sub Regen(whichViewports As Common.AcRegenType) Implements IAcadDocument.Regen

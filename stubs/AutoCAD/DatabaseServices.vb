@@ -95,10 +95,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Class ObjectEventArgs
         Inherits EventArgs
-        Public ReadOnly Property DBObject As DBObject
-        Public Sub New(obj As DBObject)
-            DBObject = obj
-        End Sub
     End Class
 
     Public Class Database
@@ -134,7 +130,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             pObjects(pNextHandle) = obj
             pNextHandle += 1
             If Transactions.Count > 0 Then Transactions(Transactions.Count - 1).Added.Add(obj)
-            RaiseEvent ObjectAppended(Me, New ObjectEventArgs(obj))
+            RaiseEvent ObjectAppended(Me, New ObjectEventArgs)
         End Sub
 
         Public Function GetObjectId(createIfNotFound As Boolean, objHandle As Handle, reserved As Integer) As ObjectId
@@ -439,9 +435,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
         Friend Overrides Function SegmentBulge(i As Integer) As Double
             Return pBulges(i)
-        End Function
-        Public Function GetPoint2dAt(index As Integer) As Autodesk.AutoCAD.Geometry.Point2d
-            Return pPoints(index)
         End Function
         Public Function GetBulgeAt(index As Integer) As Double
             Return pBulges(index)
