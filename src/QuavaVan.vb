@@ -261,7 +261,10 @@ Partial Public Class QuavaVan
             End If
             tr.Commit()
         Catch ex As Exception
-
+            TORTERIOTools.TORTERIOMessaging.MessageAdd("Fehler bei Prüfung der Layer '" & LayerNames & "'",
+                                             "TORTERIO.QuavaVan.MapClean2",
+                                             ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Error_Default, False, Nothing)
+            DataOK = False
         Finally
             If tr IsNot Nothing Then
                 tr.Dispose()
@@ -270,6 +273,7 @@ Partial Public Class QuavaVan
         End Try
 
 
+        Try
         'Work only on layers with valid objects
         If DataOK Then
             ' Option names understood by the topology cleaner.
@@ -463,11 +467,12 @@ Partial Public Class QuavaVan
             Loop
             AcadVersionSpecific.MapClean2_Dispose(topoClean, Var, VarSub)
         End If
-
-        If DocLock IsNot Nothing Then
-            DocLock.Dispose()
-            DocLock = Nothing
-        End If
+        Finally
+            If DocLock IsNot Nothing Then
+                DocLock.Dispose()
+                DocLock = Nothing
+            End If
+        End Try
         AcadDoc.Editor.UpdateScreen()
         ' The regen goes through the COM ActiveDocument and not AcadDoc. It affects the active
         ' viewport of whatever document is active.
@@ -573,6 +578,7 @@ Partial Public Class QuavaVan
             Dim ClayerSave As ObjectId = AcadDoc.Database.Clayer
             Dim DestLayerId As ObjectId
             Dim DestLayerDesc As String = ""
+            Try
             DestLayerId = TORTERIOAcadConn.TORTERIOAcTools.createLayer(tr, AcadDoc.Database, DestLayerName, 7, -1, 0, "",
                                                              True, True, 0)
             If DestLayerId.IsValid Then
@@ -628,10 +634,13 @@ Partial Public Class QuavaVan
 
             'Restore Environment
             AcadDoc.Database.Clayer = ClayerSave
-            If Not DocLock Is Nothing Then
-                DocLock.Dispose()
-                DocLock = Nothing
-            End If
+            Finally
+                If Not tr Is Nothing Then tr.Dispose()
+                If Not DocLock Is Nothing Then
+                    DocLock.Dispose()
+                    DocLock = Nothing
+                End If
+            End Try
         Else
             TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("keine Geometrie für Topologiebildung vorhanden", True, False, True)
         End If
@@ -1224,6 +1233,8 @@ Partial Public Class QuavaVan
             End If
 
         Catch ex As Exception
+            RemoveHandler AcadDoc.Database.ObjectAppended, AddressOf EventHandler_PLinesCreated
+            RemoveHandler AcadDoc.CommandFailed, AddressOf EventHandler_CommandFailed
             TORTERIOTools.TORTERIOMessaging.MessageAdd("Fehler bei Erstellung geschlossener Polylinien aus Temp-Topologie",
                                              "TORTERIO.QuavaVan.MapTopoToClosedPoly",
                                              ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Error_Default, False, Nothing)
@@ -1315,10 +1326,11 @@ Partial Public Class QuavaVan
         ' content is kept and new results are appended.
         If RetGisGeom Is Nothing Then RetGisGeom = New List(Of TORTERIOGisGeom.GisGeomBase)
         If RetAttributiveData Is Nothing Then RetAttributiveData = New DataTable
+        Dim MapTopo As Autodesk.Gis.Map.Topology.TopologyModel = Nothing
         Try
             If MapTopoExists(TopoName) Then
                 Dim mapApp As Autodesk.Gis.Map.MapApplication = Gis.Map.HostMapApplicationServices.Application
-                Dim MapTopo As Autodesk.Gis.Map.Topology.TopologyModel = mapApp.ActiveProject.Topologies.Item(TopoName)
+                MapTopo = mapApp.ActiveProject.Topologies.Item(TopoName)
                 MapTopo.Open(Gis.Map.Topology.OpenMode.Read)
                 If MapTopo.IsPointType Then
 
@@ -1397,8 +1409,6 @@ Partial Public Class QuavaVan
                                                       TORTERIOTools.TORTERIOMessaging.MsgTypes.Error_Default, False, Nothing)
                     getMapTopologyGeometry = False
                 End If
-                ' The topology is closed only on the normal path. The outer Catch does not close
-                ' it.
                 MapTopo.Close()
             Else
                 TORTERIOTools.TORTERIOMessaging.MessageAdd2("Topology does not exist '" & TopoName & "'.",
@@ -1410,6 +1420,7 @@ Partial Public Class QuavaVan
             TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error evalualting Topology '" & TopoName & "'.",
                                               Nothing,
                                               TORTERIOTools.TORTERIOMessaging.MsgTypes.Error_Default, False, Nothing)
+            If MapTopo IsNot Nothing AndAlso Not MapTopo.Status = Gis.Map.Topology.Status.Closed Then MapTopo.Close()
             getMapTopologyGeometry = False
         End Try
     End Function
@@ -1780,7 +1791,10 @@ Partial Public Class QuavaVan
 
                                 End If
                             Catch ex As Exception
-                                Diagnostics.Debug.Print("")
+                                TORTERIOTools.TORTERIOMessaging.MessageAdd("Fehler bei Zuweisung an Feld '" & CurCol.ColumnName & "'",
+                                                                 "TORTERIO.QuavaVan.setMapODRecords",
+                                                                 ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Error_Default, False, Nothing)
+                                setMapODRecords = False
                             End Try
                         End If
                     Next
@@ -2006,17 +2020,17 @@ Partial Public Class QuavaVan
 
                                 Select Case DataType
                                     Case Gis.Map.Constants.DataType.map_char
-                                        retData.Add(SpEntId, FlVal.ToString)
+                                        retData.Add(SpEntId, FlVal.StrValue)
                                     Case Gis.Map.Constants.DataType.map_int
                                         retData.Add(SpEntId, FlVal.Int32Value)
                                     Case Gis.Map.Constants.DataType.map_bol
                                         ' Boolean and untyped values are returned as strings,
                                         ' integers as Int32 and reals as Double.
-                                        retData.Add(SpEntId, FlVal.ToString)
+                                        retData.Add(SpEntId, FlVal.StrValue)
                                     Case Gis.Map.Constants.DataType.map_real
                                         retData.Add(SpEntId, FlVal.DoubleValue)
                                     Case Gis.Map.Constants.DataType.map_no_type
-                                        retData.Add(SpEntId, FlVal.ToString)
+                                        retData.Add(SpEntId, FlVal.StrValue)
                                 End Select
                                 ODRec.Dispose()
 
@@ -2131,12 +2145,9 @@ Partial Public Class QuavaVan
                     mapDefColl.Clear()
                     If getODStrucForExport(mapProj, ODTableName, mapDefColl, FieldNameLenMax) Then
                         mapExp.SetExportDataMappings(mapDefColl)
-                        ' The export runs only when ODTableName is given and its mappings could be
-                        ' built. Without a table name nothing is exported and the result stays -1.
-                        createShape = CType(mapExp.Export(False).EntitiesExported, Integer)
                     End If
                 End If
-                ' The message is sent even when nothing was exported, in which case it reports -1.
+                createShape = CType(mapExp.Export(False).EntitiesExported, Integer)
                 TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(vbCrLf & "Datei '" & FileNameShort & "': " & createShape.ToString & " Elemente exportiert",
                                                         True, False, True)
             Else
@@ -2364,7 +2375,7 @@ Partial Public Class QuavaVan
                                     MapFlType = Gis.Map.Constants.DataType.map_char
                             End Select
                             Dim mapFlDef As Gis.Map.ObjectData.FieldDefinition =
-                                MapFlDefs.Add(TInfo(0).ToString,
+                                MapFlDefs.Add(FlName,
                                       TInfo(0).ToString,
                                       MapFlType,
                                       MapFlDefs.Count)
@@ -2539,6 +2550,7 @@ Partial Public Class QuavaVan
                         TORTERIOTools.TORTERIOMessaging.MessageAdd("Unbekannter Fehler bei Objektdaten-Kopieerstellung (1)",
                                                          "TORTERIO.QuavaVan.copyTableContent",
                                                          ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Error_Default, False, Nothing)
+                        IsOk = False
                     Finally
                         If tr IsNot Nothing Then
                             tr.Dispose()

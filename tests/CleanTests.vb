@@ -65,6 +65,8 @@ Public Class CleanTests
         Console.SetOut(output)
         Assert.False(TORTERIO.QuavaVan.MapClean2(Doc, "EMPTY", 0.01, False, 5))
         Assert.False(TORTERIO.QuavaVan.MapClean2(Doc, "RAW", 0.01, False, 1))
+        Assert.False(TORTERIO.QuavaVan.MapClean2(Doc, "[RAW", 0.01, False, 5))
+        Assert.StartsWith("Fehler bei Prüfung der Layer", LastMessage())
         Console.SetOut(New IO.StreamWriter(Console.OpenStandardOutput) With {.AutoFlush = True})
         Assert.Contains("No objects exist to cleanup, function cancelled.", output.ToString)
         Assert.Equal(before, Shape(Entities("RAW")))

@@ -123,9 +123,11 @@ Public Class ObjectDataTests
         tb.Rows.Add("LANES", "System.Int32", "4", 2)
         tb.Rows.Add("NAME", "String", "30", 1)
         tb.Rows.Add("COST", "System.Decimal", "8", 4)
+        tb.Rows.Add("DESCRIPTION_LONG", "String", "50", 5)
+        tb.Rows.Add("DESCRIPTION_SHORT", "String", "20", 6)
         Assert.Equal("F", TORTERIO.QuavaVan.createMapODTable2(tb, 10, names))
         Dim defs As Autodesk.Gis.Map.ObjectData.FieldDefinitions = Project().ODTables("F").FieldDefinitions
-        Assert.Equal({"NAME:map_char", "LANES:map_int", "WIDTH:map_real", "COST:map_char"},
+        Assert.Equal({"NAME:map_char", "LANES:map_int", "WIDTH:map_real", "COST:map_char", "DESCRIPTIO:map_char"},
                      Enumerable.Range(0, defs.Count).Select(Function(i) defs(i).Name & ":" & defs(i).Type.ToString))
         Assert.Equal("", TORTERIO.QuavaVan.createMapODTable2(tb.Clone, 10, names))
     End Sub

@@ -100,7 +100,7 @@ Namespace Autodesk.Gis.Map
             End Sub
             Public ReadOnly Property StrValue As String
                 Get
-                    Return ToString()
+                    Return Convert.ToString(pValue, Globalization.CultureInfo.InvariantCulture)
                 End Get
             End Property
             Public ReadOnly Property Int32Value As Integer
@@ -126,9 +126,6 @@ Namespace Autodesk.Gis.Map
                     Case Else : pValue = CStr(value)
                 End Select
                 Return Me
-            End Function
-            Public Overrides Function ToString() As String
-                Return Convert.ToString(pValue, Globalization.CultureInfo.InvariantCulture)
             End Function
         End Class
     End Namespace
