@@ -1254,10 +1254,10 @@ Partial Public Class QuavaVan
         getMapTopoNames = Nothing
         Try
             Dim mapApp As Autodesk.Gis.Map.MapApplication = Gis.Map.HostMapApplicationServices.Application
-            Dim mapODTryBles As ArrayList = getMapODTableNames()
-            If Not mapODTryBles Is Nothing Then
+            Dim mapODTables As ArrayList = getMapODTableNames()
+            If Not mapODTables Is Nothing Then
                 Dim alTopoNames As New ArrayList
-                For Each TB As String In mapODTryBles
+                For Each TB As String In mapODTables
                     If TB.ToUpper Like "TPMID_*" Then
                         alTopoNames.Add(Microsoft.VisualBasic.Right(TB, TB.Length - 6))
                     End If
@@ -1334,11 +1334,11 @@ Partial Public Class QuavaVan
                 MapTopo.Open(Gis.Map.Topology.OpenMode.Read)
                 If MapTopo.IsPointType Then
 
-                    Dim ErrIDS As ObjectIdCollection = MapTopo.GetEntityIds
+                    Dim TopoEntIds As ObjectIdCollection = MapTopo.GetEntityIds
 
-                    If ErrIDS IsNot Nothing AndAlso ErrIDS.Count > 0 Then
-                        For Each ErrID As ObjectId In ErrIDS
-                            Dim GeomObj As Entity = TrAct.GetObject(ErrID, OpenMode.ForRead)
+                    If TopoEntIds IsNot Nothing AndAlso TopoEntIds.Count > 0 Then
+                        For Each TopoEntId As ObjectId In TopoEntIds
+                            Dim GeomObj As Entity = TrAct.GetObject(TopoEntId, OpenMode.ForRead)
                             Dim GeomResult As New TORTERIOGisGeom.GisPoint(GeomObj)
                             If GeomResult IsNot Nothing Then
                                 RetGisGeom.Add(GeomResult)
@@ -1348,13 +1348,13 @@ Partial Public Class QuavaVan
                     End If
                 ElseIf MapTopo.IsLinearType Then
 
-                    Dim ErrIDS As ObjectIdCollection = MapTopo.GetEntityIds
-                    If ErrIDS IsNot Nothing AndAlso ErrIDS.Count > 0 Then
-                        For Each ErrID As ObjectId In ErrIDS
+                    Dim TopoEntIds As ObjectIdCollection = MapTopo.GetEntityIds
+                    If TopoEntIds IsNot Nothing AndAlso TopoEntIds.Count > 0 Then
+                        For Each TopoEntId As ObjectId In TopoEntIds
                             ' GetObject returns a DBObject that is narrowed to Curve here. A
                             ' non-curve entity in a linear topology throws, which the outer Catch
                             ' turns into a False result for the whole call.
-                            Dim GeomObj As Curve = TrAct.GetObject(ErrID, OpenMode.ForRead)
+                            Dim GeomObj As Curve = TrAct.GetObject(TopoEntId, OpenMode.ForRead)
                             Dim GeomResult As New TORTERIOGisGeom.GisPolyline(GeomObj)
                             If GeomResult IsNot Nothing Then
                                 RetGisGeom.Add(GeomResult)
@@ -1365,9 +1365,9 @@ Partial Public Class QuavaVan
 
                 ElseIf MapTopo.IsPolygonType Then
 
-                    Dim ErrPolygonCollect As Gis.Map.Topology.PolygonCollection = MapTopo.GetPolygons
-                    If ErrPolygonCollect IsNot Nothing AndAlso ErrPolygonCollect.Count > 0 Then
-                        For Each CurPolygon As Gis.Map.Topology.Polygon In ErrPolygonCollect
+                    Dim TopoPolygonCollect As Gis.Map.Topology.PolygonCollection = MapTopo.GetPolygons
+                    If TopoPolygonCollect IsNot Nothing AndAlso TopoPolygonCollect.Count > 0 Then
+                        For Each CurPolygon As Gis.Map.Topology.Polygon In TopoPolygonCollect
                             ' Each polygon has its own Try, so one broken boundary is logged by
                             ' handle and the remaining polygons are still read.
                             Try
