@@ -659,7 +659,7 @@ Partial Public Class QuavaVan
 
         ' Topologies that are still open are closed before Delete. DeleteGeometry is passed
         ' through, so False keeps the drawing entities.
-        If MapAPP.ActiveProject.Topologies.Exists(TopoName, CType(1, Autodesk.Gis.Map.Topology.TopologyScope)) Then
+        If MapAPP.ActiveProject.Topologies.Exists(TopoName, Autodesk.Gis.Map.Topology.TopologyScope.Project) Then
             Dim Topos As Autodesk.Gis.Map.Topology.Topologies = MapAPP.ActiveProject.Topologies
             Dim Topo As Autodesk.Gis.Map.Topology.TopologyModel = Topos.Item(TopoName)
             If Not Topo.Status = Autodesk.Gis.Map.Topology.Status.Closed Then Topo.Close()
@@ -1279,7 +1279,7 @@ Partial Public Class QuavaVan
         Try
             Dim mapApp As Autodesk.Gis.Map.MapApplication = Gis.Map.HostMapApplicationServices.Application
             Dim Result As System.Collections.Specialized.StringCollection
-            Result = mapApp.ActiveProject.GetTableList(CType(7, Gis.Map.Constants.TableType))
+            Result = mapApp.ActiveProject.GetTableList(Gis.Map.Constants.TableType.AllTables)
             If Not Result Is Nothing AndAlso Result.Count > 0 Then
                 getMapODTableNames = New ArrayList(Result)
             End If
@@ -1589,19 +1589,19 @@ Partial Public Class QuavaVan
                     For i As Integer = 0 To MapTable.FieldDefinitions.Count - 1
                         Dim FlDef As ObjectData.FieldDefinition = MapTable.FieldDefinitions.Item(i)
                         Select Case FlDef.Type
-                            Case 3
+                            Case Gis.Map.Constants.DataType.map_char
                                 ' An OD field whose name equals one of the fixed column names
                                 ' makes Columns.Add throw, so the inner Catch returns False and no
                                 ' table is added.
                                 retDT.Columns.Add(New DataColumn(FlDef.Name, GetType(String), ""))
-                            Case 1
+                            Case Gis.Map.Constants.DataType.map_int
                                 retDT.Columns.Add(New DataColumn(FlDef.Name, GetType(Integer), ""))
                             ' Fields with this type code fall into an empty Case and get no
                             ' column. Their values are therefore never copied into the DataSet.
-                            Case 4
-                            Case 2
+                            Case Gis.Map.Constants.DataType.map_point
+                            Case Gis.Map.Constants.DataType.map_real
                                 retDT.Columns.Add(New DataColumn(FlDef.Name, GetType(Double), ""))
-                            Case 0
+                            Case Gis.Map.Constants.DataType.map_no_type
                                 retDT.Columns.Add(New DataColumn(FlDef.Name, GetType(String), ""))
                         End Select
                     Next
@@ -1723,14 +1723,14 @@ Partial Public Class QuavaVan
                     For i As Integer = 0 To MapTable.FieldDefinitions.Count - 1
                         Dim FlDef As ObjectData.FieldDefinition = MapTable.FieldDefinitions.Item(i)
                         Select Case FlDef.Type
-                            Case 3
+                            Case Gis.Map.Constants.DataType.map_char
                                 DSTable.Columns.Add(New DataColumn(FlDef.Name, GetType(String), ""))
-                            Case 1
+                            Case Gis.Map.Constants.DataType.map_int
                                 DSTable.Columns.Add(New DataColumn(FlDef.Name, GetType(Integer), ""))
-                            Case 4
-                            Case 2
+                            Case Gis.Map.Constants.DataType.map_point
+                            Case Gis.Map.Constants.DataType.map_real
                                 DSTable.Columns.Add(New DataColumn(FlDef.Name, GetType(Double), ""))
-                            Case 0
+                            Case Gis.Map.Constants.DataType.map_no_type
                                 DSTable.Columns.Add(New DataColumn(FlDef.Name, GetType(String), ""))
                         End Select
                     Next
@@ -1917,7 +1917,7 @@ Partial Public Class QuavaVan
         Try
             If MapProj.ODTables.TablesCount > 0 Then
                 Dim MapODTables As Autodesk.Gis.Map.ObjectData.Tables = MapProj.ODTables
-                Dim EntMapODRecords As Autodesk.Gis.Map.ObjectData.Records = MapODTables.GetObjectRecords(CType(0, UInteger), Ent, CType(2, Autodesk.Gis.Map.Constants.OpenMode), False)
+                Dim EntMapODRecords As Autodesk.Gis.Map.ObjectData.Records = MapODTables.GetObjectRecords(0, Ent, Autodesk.Gis.Map.Constants.OpenMode.OpenForNotify, False)
 
                 If Not EntMapODRecords Is Nothing AndAlso
                         EntMapODRecords.Count > 0 Then
@@ -2010,7 +2010,7 @@ Partial Public Class QuavaVan
                         If SpEntId.IsValid AndAlso
                             Not SpEntId.IsErased Then
                             'Read ObjectData
-                            Dim EntMapODRecords As Gis.Map.ObjectData.Records = mapODTable.GetObjectTableRecords(0, SpEntId, 2, False)
+                            Dim EntMapODRecords As Gis.Map.ObjectData.Records = mapODTable.GetObjectTableRecords(0, SpEntId, Gis.Map.Constants.OpenMode.OpenForNotify, False)
                             If Not EntMapODRecords Is Nothing AndAlso EntMapODRecords.Count > 0 Then
 
                                 ' Only the first record of each entity is read. Further records of
@@ -2217,7 +2217,7 @@ Partial Public Class QuavaVan
                         ' current document.
                         NewLayer.SetLayerName(
                             Autodesk.Gis.Map.ImportExport.LayerNameType.DefinedNames,
-                            CType(TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current, False).ActiveLayer, Autodesk.AutoCAD.Interop.Common.IAcadLayer).Name)
+                            TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current, False).ActiveLayer.Name)
                     End If
 
                     ' An existing OD table with this name is removed before import, so the import
@@ -2518,7 +2518,7 @@ Partial Public Class QuavaVan
                             If ObjId.IsValid AndAlso Not ObjId.IsErased Then
                                 Dim EntCur As Entity = TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(tr, ObjId, OpenMode.ForRead)
                                 If EntCur.ExtensionDictionary.IsValid Then
-                                    Dim ODRecs As Gis.Map.ObjectData.Records = MapSourceTable.GetObjectTableRecords(0, EntCur, CType(2, Autodesk.Gis.Map.Constants.OpenMode), False)
+                                    Dim ODRecs As Gis.Map.ObjectData.Records = MapSourceTable.GetObjectTableRecords(0, EntCur, Autodesk.Gis.Map.Constants.OpenMode.OpenForNotify, False)
                                     If Not ODRecs Is Nothing AndAlso ODRecs.Count > 0 Then
                                         ' Only entities with exactly one source record are copied.
                                         ' Entities with several records are logged and left
