@@ -289,13 +289,12 @@ Partial Public Class QuavaVan
             Dim topoClean As Autodesk.Gis.Map.Topology.TopologyClean = Nothing
             Dim Var As Autodesk.Gis.Map.Topology.Variable = Nothing
             Dim VarSub As Autodesk.Gis.Map.Topology.Variable = Nothing
-            Dim MaxPass As Integer = MaxPassCount
             Dim PassCount As Integer = 1
             Dim Mode2DAdded As Boolean = False
             ' PassCount starts at 1 and the test is strict, so the first round runs at most
-            ' MaxPass - 1 passes. With MaxPass = 5 that is passes 1 to 4. A MaxPassCount of 1 or
-            ' less skips cleaning entirely and leaves MapClean2 False.
-            Do While PassCount < MaxPass
+            ' MaxPassCount - 1 passes. With MaxPassCount = 5 that is passes 1 to 4. A MaxPassCount
+            ' of 1 or less skips cleaning entirely and leaves MapClean2 False.
+            Do While PassCount < MaxPassCount
                 Dim PassErrors As Integer = 0
                 If topoClean Is Nothing Then
                     'Initialisiere TopoCleaning
@@ -450,16 +449,16 @@ Partial Public Class QuavaVan
                 End Try
                 AcadDoc.Editor.UpdateScreen()
                 ' The prompt appears only while the pseudo-node stage has not started. Once
-                ' Mode2DAdded is set, the loop ends silently when PassCount reaches MaxPass,
+                ' Mode2DAdded is set, the loop ends silently when PassCount reaches MaxPassCount,
                 ' whether or not that last pass was error free.
-                If Not Mode2DAdded AndAlso PassCount >= MaxPass Then
+                If Not Mode2DAdded AndAlso PassCount >= MaxPassCount Then
                     Dim MsgResult As MsgBoxResult = MsgBox(
                         "Vorgegebene Anzahl an Bereinungsvorgängen wurde durchgeführt, es konnte noch nicht alles bereinigt werden" & vbCrLf &
-                        "Weitere " & MaxPass.ToString & " Durchgänge ausführen?", MsgBoxStyle.YesNo)
+                        "Weitere " & MaxPassCount.ToString & " Durchgänge ausführen?", MsgBoxStyle.YesNo)
                     If MsgResult = MsgBoxResult.Yes Then
-                        ' Resetting to 0 instead of 1 gives every extra round the full MaxPass
-                        ' passes. With MaxPass = 5, the first round runs 4 passes and each
-                        ' confirmed extension runs 5 more.
+                        ' Resetting to 0 instead of 1 gives every extra round the full
+                        ' MaxPassCount passes. With MaxPassCount = 5, the first round runs 4
+                        ' passes and each confirmed extension runs 5 more.
                         PassCount = 0
                     End If
                 End If
@@ -577,7 +576,6 @@ Partial Public Class QuavaVan
             'Save Clayer
             Dim ClayerSave As ObjectId = AcadDoc.Database.Clayer
             Dim DestLayerId As ObjectId
-            Dim DestLayerDesc As String = ""
             Try
             DestLayerId = TORTERIOAcadConn.TORTERIOAcTools.createLayer(tr, AcadDoc.Database, DestLayerName, 7, -1, 0, "",
                                                              True, True, 0)
@@ -1253,7 +1251,6 @@ Partial Public Class QuavaVan
     Public Shared Function getMapTopoNames() As ArrayList
         getMapTopoNames = Nothing
         Try
-            Dim mapApp As Autodesk.Gis.Map.MapApplication = Gis.Map.HostMapApplicationServices.Application
             Dim mapODTables As ArrayList = getMapODTableNames()
             If Not mapODTables Is Nothing Then
                 Dim alTopoNames As New ArrayList
@@ -1485,12 +1482,10 @@ Partial Public Class QuavaVan
             If RetCurve.Closed Then RetPolyline.Closed = True
 
 
-            Dim CloneCurve As Curve
-            CloneCurve = RetPolyline
             ' The first edge becomes the base curve and all later edges are collected to be joined
             ' onto it. Joining needs the edges to meet end to end as GetEdges returns them.
             If RetPline Is Nothing Then
-                RetPline = CloneCurve
+                RetPline = RetPolyline
             Else
                 ' The array grows by one slot per edge. It starts empty, with an upper bound of
                 ' -1, so the first ReDim makes slot 0.
@@ -1640,8 +1635,7 @@ Partial Public Class QuavaVan
                 Dim DSDataRow As DataRow = DSTable.NewRow
                 Dim EntCur As Autodesk.AutoCAD.DatabaseServices.Curve = TryCast(Ent, Autodesk.AutoCAD.DatabaseServices.Curve)
                 For Each DCol As DataColumn In DSTable.Columns
-                    Dim ColName As String = DCol.ColumnName
-                    Select Case ColName
+                    Select Case DCol.ColumnName
                         Case "EntHandle"
                             DSDataRow.Item(DCol.ColumnName) = Hex(Ent.Handle.Value)
                         Case "EntLen"
@@ -1916,8 +1910,7 @@ Partial Public Class QuavaVan
         getMapODRecords = Nothing
         Try
             If MapProj.ODTables.TablesCount > 0 Then
-                Dim MapODTables As Autodesk.Gis.Map.ObjectData.Tables = MapProj.ODTables
-                Dim EntMapODRecords As Autodesk.Gis.Map.ObjectData.Records = MapODTables.GetObjectRecords(0, Ent, Autodesk.Gis.Map.Constants.OpenMode.OpenForNotify, False)
+                Dim EntMapODRecords As Autodesk.Gis.Map.ObjectData.Records = MapProj.ODTables.GetObjectRecords(0, Ent, Autodesk.Gis.Map.Constants.OpenMode.OpenForNotify, False)
 
                 If Not EntMapODRecords Is Nothing AndAlso
                         EntMapODRecords.Count > 0 Then
@@ -2229,8 +2222,7 @@ Partial Public Class QuavaVan
                         NewLayer.SetDataMapping(Autodesk.Gis.Map.ImportExport.ImportDataMapping.PojectSpecified, OdTableName)
                     End If
                 Next
-                Dim pResults As Gis.Map.ImportExport.ImportResults = mapImp.Import(False)
-                importShape = pResults.EntitiesImported
+                importShape = mapImp.Import(False).EntitiesImported
             Catch ex As Exception
                 TORTERIOTools.TORTERIOMessaging.MessageAdd("Fehler bei Import von ShapeFile '" & FullFileName & "' (1)",
                                                  "TORTERIO.QuavaVan.importShape",
@@ -2297,15 +2289,13 @@ Partial Public Class QuavaVan
                             ' gives "ROAD_NAM".
                             FlName = Left(TCol.ColumnName.Replace("|", "_"), FieldNameLenMax)
                         End If
-                        Dim ColNameU As String = FlName
                         ' When truncation makes two names equal, the first column wins and later
                         ' ones are skipped without a message.
-                        If MapFlDefs.GetColumnIndex(ColNameU) < 0 Then
-                            Dim mapFlDef As Gis.Map.ObjectData.FieldDefinition =
-                                MapFlDefs.Add(FlName,
-                                              FlDesc,
-                                              MapFlType,
-                                              MapFlDefs.Count)
+                        If MapFlDefs.GetColumnIndex(FlName) < 0 Then
+                            MapFlDefs.Add(FlName,
+                                          FlDesc,
+                                          MapFlType,
+                                          MapFlDefs.Count)
                         End If
 
                     Catch ex As Exception
@@ -2374,11 +2364,10 @@ Partial Public Class QuavaVan
                                 Case Else
                                     MapFlType = Gis.Map.Constants.DataType.map_char
                             End Select
-                            Dim mapFlDef As Gis.Map.ObjectData.FieldDefinition =
-                                MapFlDefs.Add(FlName,
-                                      TInfo(0).ToString,
-                                      MapFlType,
-                                      MapFlDefs.Count)
+                            MapFlDefs.Add(FlName,
+                                          TInfo(0).ToString,
+                                          MapFlType,
+                                          MapFlDefs.Count)
                         End If
 
                     Catch ex As Exception
@@ -2531,9 +2520,7 @@ Partial Public Class QuavaVan
                                             ' have the source's field layout at least up to the
                                             ' source field count, as copyTableStructure produces.
                                             For i As Integer = 0 To MapSourceTable.FieldDefinitions.Count - 1
-                                                Dim ODRecVal As Gis.Map.Utilities.MapValue = ODRec.Item(i)
-                                                Dim ODRecCopyVal As Gis.Map.Utilities.MapValue = ODRecCopy.Item(i)
-                                                ODRecCopyVal.Assign(ODRecVal)
+                                                ODRecCopy.Item(i).Assign(ODRec.Item(i))
                                             Next
                                             MapDestTable.AddRecord(ODRecCopy, ObjId)
                                         ElseIf ODRecs.Count > 1 Then
