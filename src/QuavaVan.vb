@@ -2408,14 +2408,14 @@ Partial Public Class QuavaVan
                 Dim MapApp As Gis.Map.MapApplication = Gis.Map.HostMapApplicationServices.Application
                 Dim MapProj As Gis.Map.Project.ProjectModel = MapApp.ActiveProject
                 Dim IsOk As Boolean = True
-                'a) check if source table exists
+                'check if source table exists
                 If IsOk AndAlso Not MapProj.ODTables.IsTableDefined(SourceTableName) Then
                     TORTERIOTools.TORTERIOMessaging.MessageAdd("Tabelle '" & SourceTableName & "' existiert nicht",
                                                      "TORTERIO.QuavaVan.copyTableStructure",
                                                      Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Error_Default, False, Nothing)
                     IsOk = False
                 End If
-                'b1) remove dest table
+                'remove dest table
                 If IsOk AndAlso MapProj.ODTables.IsTableDefined(DestTableName) Then
                     If overwriteExistingTable Then
                         MapProj.ODTables.RemoveTable(DestTableName)
@@ -2425,7 +2425,7 @@ Partial Public Class QuavaVan
                         IsOk = False
                     End If
                 End If
-                'b2) copy table structure
+                'copy table structure
                 If IsOk Then
                     Dim MapFlDefs As Gis.Map.ObjectData.FieldDefinitions = MapProj.MapUtility.NewODFieldDefinitions
                     Dim MapSourceTable As Gis.Map.ObjectData.Table = MapProj.ODTables.Item(SourceTableName)
@@ -2479,14 +2479,14 @@ Partial Public Class QuavaVan
                 Dim MapApp As Gis.Map.MapApplication = Gis.Map.HostMapApplicationServices.Application
                 Dim MapProj As Gis.Map.Project.ProjectModel = MapApp.ActiveProject
                 Dim IsOk As Boolean = True
-                'a) check if source table exists
+                'check if source table exists
                 If IsOk AndAlso Not MapProj.ODTables.IsTableDefined(SourceTableName) Then
                     TORTERIOTools.TORTERIOMessaging.MessageAdd("Quell-Tabelle '" & SourceTableName & "' existiert nicht",
                                                      "TORTERIO.QuavaVan.copyTableContent",
                                                      Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Error_Default, False, Nothing)
                     IsOk = False
                 End If
-                'b) check if dest table exists
+                'check if dest table exists
                 If IsOk AndAlso Not MapProj.ODTables.IsTableDefined(DestTableName) Then
                     TORTERIOTools.TORTERIOMessaging.MessageAdd("Ziel-Tabelle '" & DestTableName & "' existiert nicht",
                                                      "TORTERIO.QuavaVan.copyTableContent",
